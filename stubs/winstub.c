@@ -20,6 +20,7 @@
 #include <stdlib.h>
 #include <string.h>
 #include <strings.h>
+#include <time.h>
 #include <unistd.h>
 
 typedef uint16_t WCHAR;
@@ -170,10 +171,14 @@ enum { RIDEV_REMOVE = 1, RID_INPUT = 0x10000003, RIDI_DEVICENAME = 0x20000007,
        WM_INPUT_DEVICE_CHANGE = 0xFE, WM_INPUT = 0xFF, GIDC_ARRIVAL = 1, GIDC_REMOVAL = 2,
        RING = 1024 };
 
-/* Packets already posted, found again by GetRawInputData through their number (the lParam). */
+/* Packets already posted, found again by GetRawInputData through their number (the lParam).
+ * Mono's Windows Forms keeps posted messages in a queue of ten that loses their order when it
+ * grows while wrapped around, so after posting a packet the reader waits (a second at most) until
+ * the program has fetched it. */
 static pthread_mutex_t ring_lock = PTHREAD_MUTEX_INITIALIZER;
+static pthread_cond_t fetched = PTHREAD_COND_INITIALIZER;
 static RAWINPUT ring[RING];
-static UINT ring_number[RING], last_number;
+static UINT ring_number[RING], last_number, last_fetched;
 
 static pthread_t reader;
 static volatile int reading;
@@ -217,6 +222,13 @@ static void deliver(Display *dpy, Atom post, const char *line)
     ev.xclient.data.l[3] = lparam;
     XSendEvent(dpy, target, False, 0, &ev);
     XFlush(dpy);
+    if (msg != WM_INPUT) return;
+    struct timespec until;
+    clock_gettime(CLOCK_REALTIME, &until);
+    until.tv_sec++;
+    pthread_mutex_lock(&ring_lock);
+    while (reading && last_fetched < lparam && !pthread_cond_timedwait(&fetched, &ring_lock, &until)) ;
+    pthread_mutex_unlock(&ring_lock);
 }
 
 /* Follows the input file from its start, line by line, until RIDEV_REMOVE. */
@@ -253,7 +265,10 @@ int RegisterRawInputDevices(const RAWINPUTDEVICE *rid, UINT count, UINT size)
         if (rid[i].dwFlags & RIDEV_REMOVE) {
             if (rid[i].hwndTarget) return errno = ERROR_INVALID_PARAMETER, 0;
             if (reading) {
+                pthread_mutex_lock(&ring_lock);
                 reading = 0;
+                pthread_cond_broadcast(&fetched);
+                pthread_mutex_unlock(&ring_lock);
                 pthread_join(reader, NULL);
             }
             fprintf(stderr, "stub: raw input unregistered (RIDEV_REMOVE)\n");
@@ -281,6 +296,8 @@ UINT GetRawInputData(uintptr_t number, UINT command, void *data, UINT *size, UIN
     pthread_mutex_lock(&ring_lock);
     int known = number && ring_number[number % RING] == number;
     packet = ring[number % RING];
+    if (known && number > last_fetched) last_fetched = number;
+    pthread_cond_broadcast(&fetched);
     pthread_mutex_unlock(&ring_lock);
     if (!known) return FAIL(ERROR_INVALID_HANDLE);
     if (!data) return *size = sizeof packet, 0;
