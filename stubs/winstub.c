@@ -130,24 +130,15 @@ static struct ent *load(int *count)
     return t;
 }
 
-/* Copies into out the raw-input device with this handle. */
-static int device_by_handle(uintptr_t handle, struct ent *out)
+/* Copies into out the raw-input device with this interface path (case ignored) or, with path
+ * NULL, with this handle. */
+static int find_device(const char *path, uintptr_t handle, struct ent *out)
 {
     int n, found = 0;
     struct ent *t = load(&n);
     for (int i = 0; i < n && !found; i++)
-        if (RAW(&t[i]) && strtoull(F(&t[i], 0), NULL, 0) == handle) *out = t[i], found = 1;
-    free(t);
-    return found;
-}
-
-/* Copies into out the raw-input device with this interface path; paths ignore case. */
-static int device_by_path(const char *path, struct ent *out)
-{
-    int n, found = 0;
-    struct ent *t = load(&n);
-    for (int i = 0; i < n && !found; i++)
-        if (RAW(&t[i]) && !strcasecmp(F(&t[i], 2), path)) *out = t[i], found = 1;
+        if (RAW(&t[i]) && (path ? !strcasecmp(F(&t[i], 2), path) : strtoull(F(&t[i], 0), NULL, 0) == handle))
+            *out = t[i], found = 1;
     free(t);
     return found;
 }
@@ -331,7 +322,7 @@ UINT GetRawInputDeviceInfoW(uintptr_t device, UINT command, WCHAR *data, UINT *s
 {
     struct ent e;
     if (command != RIDI_DEVICENAME || !size) return FAIL(ERROR_INVALID_PARAMETER);
-    if (!device_by_handle(device, &e)) return FAIL(ERROR_INVALID_HANDLE);
+    if (!find_device(NULL, device, &e)) return FAIL(ERROR_INVALID_HANDLE);
     UINT need = to16(F(&e, 2), NULL, 0) + 1;
     if (!data) return *size = need, 0;
     if (*size < need) return *size = need, FAIL(ERROR_INSUFFICIENT_BUFFER);
@@ -349,7 +340,7 @@ uintptr_t CreateFileW(const char *path, UINT access, UINT share, void *security,
                       UINT flags, void *template_file)
 {
     struct ent e;
-    if (!device_by_path(path, &e) || strcmp(F(&e, 1), "1")) return errno = ERROR_FILE_NOT_FOUND, (uintptr_t)-1;
+    if (!find_device(path, 0, &e) || strcmp(F(&e, 1), "1")) return errno = ERROR_FILE_NOT_FOUND, (uintptr_t)-1;
     return __sync_add_and_fetch(&last_file, 4);
 }
 
@@ -387,7 +378,7 @@ int CM_Get_Device_Interface_PropertyW(const WCHAR *path, const DEVPROPKEY *key, 
     char key8[1024];
     struct ent e;
     to8(path, key8, sizeof key8);
-    if (!device_by_path(key8, &e)) return CR_NO_SUCH_DEVICE_INTERFACE;
+    if (!find_device(key8, 0, &e)) return CR_NO_SUCH_DEVICE_INTERFACE;
     if (memcmp(key, &instance_id_key, sizeof *key)) return CR_NO_SUCH_VALUE;
     return string_property(F(&e, 3), type, buf, size);
 }
