@@ -301,7 +301,7 @@ Public Class BluetoothPad
                 ' node cannot be located, or a node has no parent.
                 If address <> 0 Then Exit For
                 Dim devInst As UInteger = 0
-                If CM_Locate_DevNode(devInst, id, 0) <> 0 Then Exit For
+                If CM_Locate_DevNode(devInst, id, 0) <> CR_SUCCESS Then Exit For
                 Dim parent = DevNodeString(devInst, DEVPKEY_Device_Parent)
                 If parent = "" Then Exit For
                 id = parent
@@ -435,7 +435,7 @@ Public Class BluetoothPad
             ' non-empty string property.
             If cbSize = 0 OrElse propType <> DEVPROP_TYPE_STRING Then Return ""
             Dim buf(CInt(cbSize) - 1) As Byte
-            If CM_Get_Device_Interface_Property(interfacePath, DEVPKEY_Device_InstanceId, propType, buf, cbSize, 0) <> 0 Then Return ""
+            If CM_Get_Device_Interface_Property(interfacePath, DEVPKEY_Device_InstanceId, propType, buf, cbSize, 0) <> CR_SUCCESS Then Return ""
             ' The buffer holds UTF-16 text with a trailing NUL, which is trimmed.
             Return System.Text.Encoding.Unicode.GetString(buf).TrimEnd(Chr(0))
         Catch
@@ -460,7 +460,7 @@ Public Class BluetoothPad
             CM_Get_DevNode_Property(devInst, key, propType, Nothing, cbSize, 0)
             If cbSize = 0 OrElse propType <> DEVPROP_TYPE_STRING Then Return ""
             Dim buf(CInt(cbSize) - 1) As Byte
-            If CM_Get_DevNode_Property(devInst, key, propType, buf, cbSize, 0) <> 0 Then Return ""
+            If CM_Get_DevNode_Property(devInst, key, propType, buf, cbSize, 0) <> CR_SUCCESS Then Return ""
             Return System.Text.Encoding.Unicode.GetString(buf).TrimEnd(Chr(0))
         Catch
             Return ""

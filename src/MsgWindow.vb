@@ -26,9 +26,9 @@ Public Class MsgWindow
     End Sub
 
     Protected Overrides Sub WndProc(ByRef m As Message)
-        If m.Msg = 255 Then ' WM_INPUT
+        If m.Msg = BluetoothPad.WM_INPUT Then
             RaiseEvent RawInput(m.LParam)
-        ElseIf m.Msg = 254 Then ' WM_INPUT_DEVICE_CHANGE
+        ElseIf m.Msg = BluetoothPad.WM_INPUT_DEVICE_CHANGE Then
             RaiseEvent DeviceChange(m.WParam, m.LParam)
         End If
         ' Default processing still runs after subscribers return.
