@@ -682,25 +682,25 @@ Public Class BluetoothPad
     ''' </summary>
     Public Sub ProcessDeviceChange(wParam As IntPtr, lParam As IntPtr)
         Try
-            Dim chainState As Integer = wParam.ToInt32()
-            Dim deviceEnumerationFlagValue As IntPtr = lParam
+            Dim change As Integer = wParam.ToInt32()
+            Dim hDevice As IntPtr = lParam
             If _lockedDeviceName = "" Then Return
             ' On removal the handle may already be gone. The name lookup then gives "", so present
             ' is False, and removal relies on the handle match or a fresh presence check.
-            Dim key = DeviceKey(DeviceNameFor(deviceEnumerationFlagValue))
+            Dim key = DeviceKey(DeviceNameFor(hDevice))
             Dim present = key <> "" AndAlso String.Equals(key, _lockedDeviceName, StringComparison.OrdinalIgnoreCase)
-            If chainState = GIDC_ARRIVAL Then
+            If change = GIDC_ARRIVAL Then
                 ' Arrival alone is not trusted; the full check (enumerated, openable, link
                 ' connected) must also pass.
                 If present AndAlso IsLockedDevicePresent() Then ReportPresence(True)
-            ElseIf chainState = GIDC_REMOVAL Then
+            ElseIf change = GIDC_REMOVAL Then
                 ' Removal is reported if the key matches, the handle is the last bound one, or the
                 ' locked device can no longer be found. Any one of these is enough.
-                If present OrElse deviceEnumerationFlagValue = _lockedHandle OrElse Not IsLockedDevicePresent() Then ReportPresence(False)
-                If deviceEnumerationFlagValue = _lockedHandle Then _lockedHandle = IntPtr.Zero
+                If present OrElse hDevice = _lockedHandle OrElse Not IsLockedDevicePresent() Then ReportPresence(False)
+                If hDevice = _lockedHandle Then _lockedHandle = IntPtr.Zero
                 ' The cache entry is dropped after it was used above, because the system can hand
                 ' the same handle value to another device.
-                _nameCache.Remove(deviceEnumerationFlagValue)
+                _nameCache.Remove(hDevice)
             End If
         Catch
             ' Never let a change-notification burst take down the form.
