@@ -383,17 +383,30 @@ int CM_Get_Device_Interface_PropertyW(const WCHAR *path, const DEVPROPKEY *key, 
     return string_property(F(&e, 3), type, buf, size);
 }
 
-/* A node's DEVINST is its place among the table's node lines, from 1. */
+/* A node's DEVINST is its place among the table's node lines, from 1. Copies into out the node
+ * with this instance id (case ignored) or, with id NULL, with this DEVINST, and returns its
+ * DEVINST, or 0 when there is none. */
+static UINT find_node(const char *id, UINT devinst, struct ent *out)
+{
+    int n;
+    UINT node = 0, found = 0;
+    struct ent *t = load(&n);
+    for (int i = 0; i < n && !found; i++) {
+        if (t[i].kind != NODE) continue;
+        node++;
+        if (id ? !strcasecmp(F(&t[i], 0), id) : node == devinst) *out = t[i], found = node;
+    }
+    free(t);
+    return found;
+}
+
 int CM_Locate_DevNodeW(UINT *devinst, const WCHAR *id, UINT flags)
 {
     char key[1024];
-    int n, node = 0, found = 0;
-    struct ent *t = load(&n);
+    struct ent e;
     to8(id, key, sizeof key);
-    for (int i = 0; i < n && !found; i++)
-        if (t[i].kind == NODE) node++, found = !strcasecmp(F(&t[i], 0), key);
-    free(t);
-    if (!found) return CR_NO_SUCH_DEVNODE;
+    UINT node = find_node(key, 0, &e);
+    if (!node) return CR_NO_SUCH_DEVNODE;
     *devinst = node;
     return CR_SUCCESS;
 }
@@ -401,16 +414,10 @@ int CM_Locate_DevNodeW(UINT *devinst, const WCHAR *id, UINT flags)
 int CM_Get_DevNode_PropertyW(UINT devinst, const DEVPROPKEY *key, UINT *type, uint8_t *buf,
                              UINT *size, UINT flags)
 {
-    int n, node = 0, result = CR_INVALID_DEVNODE;
-    struct ent *t = load(&n);
-    for (int i = 0; i < n; i++) {
-        if (t[i].kind != NODE || ++node != (int)devinst) continue;
-        result = memcmp(key, &parent_key, sizeof *key) ? CR_NO_SUCH_VALUE
-                                                       : string_property(F(&t[i], 1), type, buf, size);
-        break;
-    }
-    free(t);
-    return result;
+    struct ent e;
+    if (!find_node(NULL, devinst, &e)) return CR_INVALID_DEVNODE;
+    if (memcmp(key, &parent_key, sizeof *key)) return CR_NO_SUCH_VALUE;
+    return string_property(F(&e, 1), type, buf, size);
 }
 
 /* ---- bthprops.cpl: paired Bluetooth devices ---- */
